@@ -222,9 +222,10 @@ Public Class StructureComponent
 					' The position is added here, before its task starts, so list order
 					' follows document order even if tasks finish out of order.
 					Dim loadedPosition As StructurePosition = AddPosition()
+					Dim positionNode As XmlNode = xmlNode.ChildNodes(i)
 					Dim loadTask = New Task(Sub()
 												Thread.CurrentThread.CurrentCulture = loadCulture
-												loadedPosition.Load(xmlNode.ChildNodes(i))
+												loadedPosition.Load(positionNode)
 											End Sub)
 					taskList.Add(loadTask)
 					loadTask.Start()
@@ -237,9 +238,10 @@ Public Class StructureComponent
 					' position, so a different tag prefix is still read.
 					If Regex.IsMatch(xmlNode.ChildNodes(i).Name, "_CALCULATION\z") Then
 						Dim postionCalculation As StructurePosition = AddPosition()
+						Dim calculationNode As XmlNode = xmlNode.ChildNodes(i)
 						Dim calculationTask = New Task(Sub()
 														   Thread.CurrentThread.CurrentCulture = loadCulture
-														   postionCalculation.Load(xmlNode.ChildNodes(i))
+														   postionCalculation.Load(calculationNode)
 													   End Sub)
 						taskList.Add(calculationTask)
 						calculationTask.Start()

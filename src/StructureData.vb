@@ -921,7 +921,7 @@ Public MustInherit Class StructureData
     End Function
 
     Public Function ReplaceElement(ByVal oldElement As StructureElement, ByVal newElement As StructureElement, Optional ByVal InsertAsAClone As Boolean = True) As StructureElement
-        Dim list As StructureElementList = oldElement.Parent.List
+        Dim list As StructureCollection = oldElement.Parent.List
         ' The index is taken before removal so the new element takes the old one's position in
         ' the same list.
         Dim index = oldElement.Parent.List.IndexOf(oldElement)

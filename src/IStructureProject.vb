@@ -1,0 +1,2 @@
+Public Interface IStructureProject
+End Interface
