@@ -6,6 +6,7 @@ Imports System.Xml
 
 <Serializable()>
 Public MustInherit Class DataElement
+	Implements IDataXMLValues
 	Private m_Text As String
 	Protected m_TextEvents As TextEvents
 	''' <summary>
@@ -69,7 +70,7 @@ Public MustInherit Class DataElement
 	Public Overridable Function GetXML() As String
 		Return GetXMLValues()
 	End Function
-	Public Overridable Function GetXMLValues() As String
+	Public Overridable Function GetXMLValues() As String Implements IDataXMLValues.GetXMLValues
 		Return "<DataElement/>"
 	End Function
 
@@ -77,7 +78,7 @@ Public MustInherit Class DataElement
 		SetXMLValues(xmlNode)
 	End Sub
 
-	Public Overridable Sub SetXMLValues(ByVal xmlNode As XmlNode)
+	Public Overridable Sub SetXMLValues(ByVal xmlNode As XmlNode) Implements IDataXMLValues.SetXMLValues
 	End Sub
 
 	''' <summary>
