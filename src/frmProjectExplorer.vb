@@ -267,7 +267,7 @@ Partial Public Class frmProjectExplorer
                     ' it survives the delete.
                     If e.Button Is TBB_Cut Then
                         _Data.DeleteCurrentElement()
-                        TreeViewProject.Nodes.Remove(TreeViewProject.SelectedNode)
+                        TreeViewProject.SelectedNode.Remove()
                     End If
                 End If
 
@@ -311,7 +311,7 @@ Partial Public Class frmProjectExplorer
                 ' No is the default button.
                 If MessageBox.Show(_msg(0), My.Resources.Messages.Warning, MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) = DialogResult.Yes Then
                     _Data.DeleteCurrentElement()
-                    TreeViewProject.Nodes.Remove(TreeViewProject.SelectedNode)
+                    TreeViewProject.SelectedNode.Remove()
                 End If
 
             ElseIf e.Button Is TBB_TreeViewRefresh Then
