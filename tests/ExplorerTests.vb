@@ -23,12 +23,8 @@ Public Class ExplorerTests
 
     ''' <summary>The tree below the positions folder and the model, which must agree.</summary>
     Private Shared Function Shown(form As frmProjectExplorer) As String
-        Assert.Equal(ModelTexts(form.Data.RootComponent), Texts(Node(form).Nodes))
+        Assert.Equal(StructureDataTests.Texts(form.Data.RootComponent), Texts(Node(form).Nodes))
         Return Texts(Node(form).Nodes)
-    End Function
-
-    Private Shared Function ModelTexts(component As StructureComponent) As String
-        Return String.Join(",", component.List.Select(Function(e) If(TypeOf e Is StructureComponent, e.Text & "(" & ModelTexts(CType(e, StructureComponent)) & ")", e.Text)))
     End Function
 
     Private Shared Function ElementOf(node As TreeNode) As DataElement

@@ -11,7 +11,7 @@ Public Class StructureDataTests
         Return element
     End Function
 
-    Private Shared Function Texts(component As StructureComponent) As String
+    Friend Shared Function Texts(component As StructureComponent) As String
         Return String.Join(",", component.List.Select(Function(e) If(TypeOf e Is StructureComponent, e.Text & "(" & Texts(CType(e, StructureComponent)) & ")", e.Text)))
     End Function
 
