@@ -44,15 +44,13 @@ Public Class StructureDataTests
 
     <Fact>
     Public Sub Load_ManyPositionsOnTasks_KeepsEachText()
-        Dim pos = Function(t As String) String.Format("<{0}><Text value=""{1}""/></{0}>", StructurePosition.PositionTag, t)
-        Dim other = Function(t As String) String.Format("<OTHER_CALCULATION><Text value=""{0}""/></OTHER_CALCULATION>", t)
         Dim body As New Text.StringBuilder
         Dim expected As New List(Of String)
         For i = 0 To 59
             Select Case i Mod 3
-                Case 0 : body.Append(pos("P" & i)) : expected.Add("P" & i)
-                Case 1 : body.Append(other("O" & i)) : expected.Add("O" & i)
-                Case 2 : body.AppendFormat("<{0}><Text value=""C{1}""/>{2}</{0}>", StructureComponent.ComponentTag, i, pos("In" & i)) : expected.Add("C" & i & "(In" & i & ")")
+                Case 0 : body.Append(TestData.PositionXml("P" & i)) : expected.Add("P" & i)
+                Case 1 : body.Append(TestData.PositionXml("O" & i, "OTHER_CALCULATION")) : expected.Add("O" & i)
+                Case 2 : body.AppendFormat("<{0}><Text value=""C{1}""/>{2}</{0}>", StructureComponent.ComponentTag, i, TestData.PositionXml("In" & i)) : expected.Add("C" & i & "(In" & i & ")")
             End Select
         Next
         Dim data = TestData.Loaded("<DOCUMENT><HEADER/><CALCULATION_LIST>" & body.ToString & "</CALCULATION_LIST></DOCUMENT>")

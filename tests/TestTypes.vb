@@ -18,13 +18,17 @@ Public Class TestData
         Return If(xmlDoc.DocumentElement.Name = "OLD", Converter, Nothing)
     End Function
 
+    ''' <summary>One position element with its text, under the position tag or another.</summary>
+    Public Shared Function PositionXml(text As String, Optional tag As String = Nothing) As String
+        Return String.Format("<{0}><Text value=""{1}""/></{0}>", If(tag, StructurePosition.PositionTag), text)
+    End Function
+
     ''' <summary>A document with a component of two positions and one position at the top.</summary>
     Public Shared Function Sample(Optional component As String = "Roof") As String
-        Dim pos = Function(text As String) String.Format("<{0}><Text value=""{1}""/></{0}>", StructurePosition.PositionTag, text)
         Return String.Format("<DOCUMENT><HEADER><Project><BP_0 value=""Hall""/><BP_1 value=""""/><BP_2 value=""""/>" &
             "<Adr_0 value=""Builder""/><Adr_1 value=""""/><PrNr value=""17""/></Project></HEADER><CALCULATION_LIST>" &
             "<{0}><Text value=""{1}""/><Comment value=""North""/>{2}{3}</{0}>{4}</CALCULATION_LIST></DOCUMENT>",
-            StructureComponent.ComponentTag, component, pos("Purlin"), pos("Rafter"), pos("Column"))
+            StructureComponent.ComponentTag, component, PositionXml("Purlin"), PositionXml("Rafter"), PositionXml("Column"))
     End Function
 
     Public Shared Function Loaded(Optional xml As String = Nothing) As TestData
@@ -72,7 +76,7 @@ Public Class LineConverter
     Public Function Load(fileName As String) As Boolean Implements IFileXMLConverter.Load
         Dim lines = IO.File.ReadAllLines(fileName)
         If lines.Length = 0 OrElse lines(0).StartsWith("<") Then Return False
-        _OuterXml = "<DOCUMENT><HEADER/><CALCULATION_LIST>" & String.Concat(lines.Select(Function(l) String.Format("<{0}><Text value=""{1}""/></{0}>", StructurePosition.PositionTag, l))) & "</CALCULATION_LIST></DOCUMENT>"
+        _OuterXml = "<DOCUMENT><HEADER/><CALCULATION_LIST>" & String.Concat(lines.Select(Function(l) TestData.PositionXml(l))) & "</CALCULATION_LIST></DOCUMENT>"
         Return True
     End Function
 End Class
