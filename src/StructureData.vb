@@ -740,8 +740,8 @@ Public MustInherit Class StructureData
 
         ' This overwrites the private static field behind Application.ProductName for the rest
         ' of the process, so later Version elements and message box captions use the new name
-        ' too.
-        GetType(System.Windows.Forms.Application).GetField("productName", BindingFlags.Static Or BindingFlags.[Public] Or BindingFlags.NonPublic).SetValue(My.Application, productName)
+        ' too. Where the runtime has no such field (Mono), nothing is set.
+        GetType(System.Windows.Forms.Application).GetField("productName", BindingFlags.Static Or BindingFlags.[Public] Or BindingFlags.NonPublic)?.SetValue(My.Application, productName)
         ' PositionTag is shared and stays changed after this call, so every later save and
         ' GetDataXML writes positions under this tag.
         StructurePosition.PositionTag = productName & "_CALCULATION"

@@ -110,6 +110,28 @@ Public Class StructureDataTests
     End Sub
 
     <Fact>
+    Public Sub SaveUnderAnotherProductName_WritesPositionsUnderItsTag()
+        Dim tag = StructurePosition.PositionTag
+        Try
+            Dim data = TestData.Loaded()
+            Dim inner = CType(Root(data, 0), StructureComponent).AddComponent()
+            inner.Text = "Ridge"
+            inner.AddPosition().Text = "Tile"
+            Dim file = Path.GetTempFileName()
+            data.Save("OtherCalc", file)
+            Dim doc As New XmlDocument
+            doc.Load(file)
+            Assert.Equal(4, doc.SelectNodes("//OtherCalc_CALCULATION").Count)
+            Assert.Equal(0, doc.SelectNodes("//" & tag).Count)
+            Dim copy As New TestData
+            copy.Load(file)
+            Assert.Equal("Roof(Purlin,Rafter,Ridge(Tile)),Column", Texts(copy.RootComponent))
+        Finally
+            StructurePosition.PositionTag = tag
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Import_GivesADetachedComponent()
         Dim data As New TestData
         Dim imported = data.Import(TestData.Loaded().FileName)
