@@ -579,8 +579,9 @@ Public MustInherit Class StructureData
         Dim xmlDoc As New XmlDocument
         Dim xmlNode As XmlNode = Nothing
         Dim strComponent As StructureComponent = Nothing
-        ' Import also replaces FileName, so a later parameterless Save writes to the imported
-        ' path.
+        ' FileName points at the imported file only while it is read; the document's own file
+        ' name is put back afterwards.
+        Dim documentFileName As String = _FileName
         Me._FileName = fileName
 
         Dim myC As CultureInfo = CType(Application.CurrentCulture.Clone(), CultureInfo)
@@ -616,6 +617,7 @@ Public MustInherit Class StructureData
             If Not _MessageBoxHide Then MsgBox(ex.Message, MsgBoxStyle.Critical)
             _Error = 100
         End Try
+        _FileName = documentFileName
         Return strComponent
     End Function
 
@@ -720,8 +722,9 @@ Public MustInherit Class StructureData
             If Not String.IsNullOrEmpty(_FileName) Then
                 xmldoc.Save(_FileName)
             End If
+            DataElement.Changed = False
         Catch ex As IO.IOException
-            ' Errors are shown and not rethrown, so callers cannot tell that the save failed.
+            ' Errors are shown and not rethrown; Changed stays set, so the work counts as unsaved.
             MessageBox.Show(ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
         Catch ex As UnauthorizedAccessException
             MessageBox.Show(ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -730,8 +733,6 @@ Public MustInherit Class StructureData
         Catch ex As Exception
             MessageBox.Show(ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
-        ' Changed is reset even when the save failed.
-        DataElement.Changed = False
         Application.CurrentCulture = CurrentC
     End Sub
 
@@ -756,9 +757,9 @@ Public MustInherit Class StructureData
     ''' <param name="data">The data</param>
     ''' <returns>Returns the data XML</returns>
     Public Function GetDataXML(data As IDataXMLValues) As String
+        Dim myC As CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
         Try
 
-            Dim myC As CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
             ' Values are written with the invariant culture.
             System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("")
 
@@ -804,7 +805,7 @@ Public MustInherit Class StructureData
             Return sb.ToString.Replace("'", Convert.ToChar(34).ToString)
 
         Catch
-
+            System.Threading.Thread.CurrentThread.CurrentCulture = myC
         End Try
         ' Any failure while building yields an empty string.
         Return String.Empty
@@ -817,16 +818,20 @@ Public MustInherit Class StructureData
     Public Sub LoadRestoration(ByVal filename As String)
         Load(filename)
         ' FileName is cleared so the next save has to be given a path. Changed is set because
-        ' the restored content is not in any user file yet.
+        ' the restored content is not in any user file yet. A file that fails to load is kept.
         _FileName = String.Empty
-        'delete the restoration file
-        If File.Exists(filename) Then File.Delete(filename)
-        Changed = True
+        If _Error = 0 Then
+            'delete the restoration file
+            If File.Exists(filename) Then File.Delete(filename)
+            Changed = True
+        End If
     End Sub
 
     Public Sub SaveRestoration()
         'saveing the restoration file
         If _RootComponent.List.Count > 0 Then
+            Dim userFileName As String = _FileName
+            Dim userChanged As Boolean = DataElement.Changed
             ' An untitled document is saved as "~Restoration.xml". A file "C:\Jobs\Roof.xml"
             ' becomes "<LocalApplicationData>\<exe name>\Restoration\~Roof.xml".
             If _FileName.Length = 0 Then _FileName = "Restoration.xml"
@@ -838,11 +843,13 @@ Public MustInherit Class StructureData
             _FileName += String.Format("{0}\Restoration\", execFileInfo.Name.Replace(execFileInfo.Extension, ""))
             'when no restoration directory in directory
             If Not System.IO.Directory.Exists(_FileName) Then System.IO.Directory.CreateDirectory(_FileName)
-            ' FileName keeps pointing at the restoration copy after this, so a later
-            ' parameterless Save writes there. Save also resets Changed.
+            ' FileName and Changed are put back after the save, so a later parameterless Save
+            ' still writes the user's file and unsaved work still counts as unsaved.
             _FileName += "~" + fi.Name
 
             Call Save()
+            _FileName = userFileName
+            DataElement.Changed = userChanged
         End If
     End Sub
 
@@ -933,8 +940,10 @@ Public MustInherit Class StructureData
 
         If _SelectedElement Is oldElement Then
             ' The field is set directly, so no selection events fire; ElementReplaced is the
-            ' only notification.
+            ' only notification. The TextChanged subscription moves to the new element.
+            RemoveHandler oldElement.TextEvent.TextChanged, AddressOf DataElement_TextChangedHandler
             _SelectedElement = newElement
+            AddHandler newElement.TextEvent.TextChanged, AddressOf DataElement_TextChangedHandler
         End If
 
         OnElementReplaced(oldElement, newElement)
@@ -999,6 +1008,7 @@ Public MustInherit Class StructureData
                 RemoveHandler SelectedElementChanging, AddressOf _CurrentDataForm.DataSelectedElementChanging
                 RemoveHandler SelectedElementChanged, AddressOf _CurrentDataForm.DataSelectedElementChanged
                 CType(_CurrentDataForm, Form).Hide()
+                _CurrentDataForm = Nothing
             End If
 
             'and show the new form

@@ -93,7 +93,10 @@ Partial Public Class frmProjectExplorer
             Return _Language
         End Get
         Set(ByVal Value As Language.Language)
-            ' Each assignment adds a Changed handler; a replaced instance is not unsubscribed.
+            ' A replaced instance is unsubscribed before the new one gets the Changed handler.
+            If Not _Language Is Nothing Then
+                RemoveHandler _Language.Changed, AddressOf _Language_Changed
+            End If
             _Language = Value
             If Not _Language Is Nothing Then
                 AddHandler _Language.Changed, AddressOf _Language_Changed
@@ -336,8 +339,9 @@ Partial Public Class frmProjectExplorer
     'nimmt aus einer Image die Hintergrundfarbe (pixel(0,0))
     Private Function BackgroundImageColor(ByVal image As Image) As Color
         ' The top-left pixel is taken as the image's background color.
-        Dim bmp As Bitmap = New Bitmap(image)
-        Return bmp.GetPixel(0, 0)
+        Using bmp As Bitmap = New Bitmap(image)
+            Return bmp.GetPixel(0, 0)
+        End Using
     End Function
 
     Private Sub ShowStatusInIconsInImageList()
@@ -358,6 +362,8 @@ Partial Public Class frmProjectExplorer
                     Dim rect As Rectangle = New Rectangle(0, 0, img.Width, img.Height)
                     graph.DrawImage(immg, rect, 0, 0, img.Width, img.Height, GraphicsUnit.Pixel, attr)
                     TreeViewProject.ImageList.Images.Add(img)
+                    graph.Dispose()
+                    attr.Dispose()
                 Next
             Next
         End If
@@ -662,10 +668,10 @@ Partial Public Class frmProjectExplorer
                             Dim A_Element As StructureElement = DirectCast(A_Node1Drop.NodeDataElement, StructureElement)
 
                             ' The element leaves its old parent's list before it is inserted, so
-                            ' it is never in two lists. The target index is read from the tree
-                            ' while the dragged node is still in it.
+                            ' it is never in two lists. The target index is read from the list
+                            ' after that, so the element lands before the target as in the tree.
                             DirectCast(A_Node1Drop.NodeDataElement, StructureElement).Parent.List.Remove(A_Node1Drop.NodeDataElement)
-                            A_ParentComponent.Insert(A_Node2Drop.Index, A_Element)
+                            A_ParentComponent.Insert(A_ParentComponent.List.IndexOf(A_Node2Drop.NodeDataElement), A_Element)
                             Dim B_NodeDrop As DataTreeNode = A_Node1Drop
                             B_NodeDrop.NodeDataElement = A_Element
                             A_Node1Drop.Remove()

@@ -37,7 +37,7 @@ Public Class ExplorerTests
     End Sub
 
     ''' <summary>Runs the action and answers the message box it opens.</summary>
-    Private Shared Sub Answer(result As DialogResult, action As Action)
+    Friend Shared Sub Answer(result As DialogResult, action As Action)
         Dim answered As Boolean
         Using timer As New Timer With {.Interval = 50}
             AddHandler timer.Tick, Sub()
@@ -158,6 +158,9 @@ Public Class ExplorerTests
             Assert.Equal("Roof(Column,Rafter,Purlin)", Shown(form))
             drop(Node(form, 0), Node(form, 0, 2))
             Assert.Equal("Roof(Column,Rafter,Purlin)", Shown(form))
+            ' onto a later position under the same component
+            drop(Node(form, 0, 0), Node(form, 0, 2))
+            Assert.Equal("Roof(Rafter,Column,Purlin)", Shown(form))
         End Using
     End Sub
 

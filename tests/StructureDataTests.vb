@@ -77,6 +77,10 @@ Public Class StructureDataTests
         Dim file = Path.GetTempFileName()
         data.Save(file)
         Assert.False(data.Changed)
+        ' a save that fails leaves the work unsaved
+        Root(data, 1).Text = "Beam"
+        ExplorerTests.Answer(DialogResult.OK, Sub() data.Save(Path.Combine(file, "below a file.xml")))
+        Assert.True(data.Changed)
         Dim doc As New XmlDocument
         doc.Load(file)
         Assert.Equal(1, doc.SelectSingleNode("/DOCUMENT/HEADER/Version").Attributes.Count)
@@ -133,9 +137,10 @@ Public Class StructureDataTests
 
     <Fact>
     Public Sub Import_GivesADetachedComponent()
-        Dim data As New TestData
+        Dim data As New TestData With {.FileName = "Own.xml"}
         Dim imported = data.Import(TestData.Loaded().FileName)
         Assert.Equal(0, data.ErrorId)
+        Assert.Equal("Own.xml", data.FileName)
         Assert.Equal("Roof(Purlin,Rafter),Column", Texts(imported))
         Assert.Empty(data.RootComponent.List)
         Assert.Null(imported.Parent)
@@ -200,19 +205,30 @@ Public Class StructureDataTests
     <Fact>
     Public Sub Restoration_SavesUnderTheRestorationFolderAndLoadsBack()
         Dim data = TestData.Loaded()
-        data.FileName = Path.Combine(Path.GetTempPath(), "Job.xml")
+        Dim job = Path.Combine(Path.GetTempPath(), "Job.xml")
+        data.FileName = job
+        Root(data, 1).Text = "Post"
         data.SaveRestoration()
-        Assert.EndsWith("Restoration\~Job.xml", data.FileName)
-        Assert.True(IO.File.Exists(data.FileName))
-        Dim restoration = data.FileName
-        Assert.Contains(New TestData().RestorationFiles, Function(f) f.FullName = New FileInfo(restoration).FullName)
+        ' the user's file and unsaved state stay the document's
+        Assert.Equal(job, data.FileName)
+        Assert.True(data.Changed)
+        Dim restoration = New TestData().RestorationFiles.Single(Function(f) f.Name = "~Job.xml").FullName
 
         Dim restored As New TestData
         restored.LoadRestoration(restoration)
-        Assert.Equal("Roof(Purlin,Rafter),Column", Texts(restored.RootComponent))
+        Assert.Equal("Roof(Purlin,Rafter),Post", Texts(restored.RootComponent))
         Assert.False(IO.File.Exists(restoration))
         Assert.Equal(String.Empty, restored.FileName)
         Assert.True(restored.Changed)
+
+        ' a restoration file that fails to load is kept and marks nothing changed
+        IO.File.WriteAllText(restoration, "<DOCUMENT><HEADER>")
+        restored = New TestData With {.MessageBoxHide = True}
+        restored.LoadRestoration(restoration)
+        Assert.Equal(100, restored.ErrorId)
+        Assert.True(IO.File.Exists(restoration))
+        Assert.False(restored.Changed)
+        IO.File.Delete(restoration)
     End Sub
 
     <Fact>
@@ -381,6 +397,13 @@ Public Class StructureDataTests
             Assert.True(second.Visible)
             data.SelectedElement = Root(data, 0)
             Assert.Equal({1, 1, 1, 1}, {first.Changing, first.Changed, second.Changing, second.Changed})
+            ' no form, then the one shown before: it is shown and sent the events again
+            data.ActivateForm(Nothing)
+            Assert.False(second.Visible)
+            data.ActivateForm(second)
+            Assert.True(second.Visible)
+            data.SelectedElement = Root(data, 1)
+            Assert.Equal(2, second.Changed)
         End Using
     End Sub
 
