@@ -312,13 +312,13 @@ Public MustInherit Class StructureData
         ' The restoration folder is LocalApplicationData\<exe name without
         ' extension>\Restoration\. For "Calc.exe" that is "...\Calc\Restoration\".
         ' SaveRestoration builds the same path.
-        Dim tfn As String = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData).Trim
-        If tfn.Chars(tfn.Length - 1) <> "\" Then tfn += "\"
-        tfn += String.Format("{0}\Restoration\", execFileInfo.Name.Replace(execFileInfo.Extension, ""))
+        Dim restorationFolder As String = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData).Trim
+        If restorationFolder.Chars(restorationFolder.Length - 1) <> "\" Then restorationFolder += "\"
+        restorationFolder += String.Format("{0}\Restoration\", execFileInfo.Name.Replace(execFileInfo.Extension, ""))
 
         'when found collect the restoration files
-        If System.IO.Directory.Exists(tfn) Then
-            Dim res As New System.IO.DirectoryInfo(tfn)
+        If System.IO.Directory.Exists(restorationFolder) Then
+            Dim res As New System.IO.DirectoryInfo(restorationFolder)
             ' The list is filled once at construction. Files written later by SaveRestoration
             ' are not added.
             For Each fi As System.IO.FileInfo In res.GetFiles
@@ -331,7 +331,7 @@ Public MustInherit Class StructureData
     Public Sub New(ass As System.Reflection.Assembly, myNameSpace As String)
         Me.New()
 
-        Dim postType As Type = Nothing
+        Dim positionType As Type = Nothing
         For Each ty As System.Type In ass.GetTypes
             ' Every type deriving from StructureProject, including the base type itself,
             ' creates an instance, and the last match in GetTypes order wins. Matching types
@@ -346,14 +346,14 @@ Public MustInherit Class StructureData
             End If
 
             If ((myNameSpace = Nothing) OrElse ty.FullName.StartsWith(myNameSpace)) And GetType(StructurePosition).IsAssignableFrom(ty) Then
-                postType = ty
+                positionType = ty
             End If
         Next
 
         If _Project Is Nothing Then _Project = New StructureProject
         If _RootComponent Is Nothing Then _RootComponent = New StructureComponent
         ' PositionType stays Nothing when the assembly has no StructurePosition type.
-        _RootComponent.PositionType = postType
+        _RootComponent.PositionType = positionType
 
         _CurrentComponent = _RootComponent
 
@@ -498,7 +498,7 @@ Public MustInherit Class StructureData
 
         sb.Append("</DOCUMENT>")
 
-        Return sb.ToString.Replace("'", Convert.ToChar(34).ToString)
+        Return sb.ToString.Replace("'", ControlChars.Quote)
 
     End Function
 
@@ -578,7 +578,7 @@ Public MustInherit Class StructureData
         _Error = 0
         Dim xmlDoc As New XmlDocument
         Dim xmlNode As XmlNode = Nothing
-        Dim strComponent As StructureComponent = Nothing
+        Dim importedComponent As StructureComponent = Nothing
         ' FileName points at the imported file only while it is read; the document's own file
         ' name is put back afterwards.
         Dim documentFileName As String = _FileName
@@ -604,9 +604,9 @@ Public MustInherit Class StructureData
                 ' This builds a detached component of the same runtime type as the root, with
                 ' the same position type, and does not attach it to the tree. It returns
                 ' Nothing if loading fails.
-                strComponent = CType(Activator.CreateInstance(_RootComponent.GetType), StructureComponent)
-                strComponent.PositionType = _RootComponent.PositionType
-                strComponent.Load(xmlNode)
+                importedComponent = CType(Activator.CreateInstance(_RootComponent.GetType), StructureComponent)
+                importedComponent.PositionType = _RootComponent.PositionType
+                importedComponent.Load(xmlNode)
 
                 Application.CurrentCulture = CurrentC
 
@@ -618,7 +618,7 @@ Public MustInherit Class StructureData
             _Error = 100
         End Try
         _FileName = documentFileName
-        Return strComponent
+        Return importedComponent
     End Function
 
 
@@ -802,7 +802,7 @@ Public MustInherit Class StructureData
 
             System.Threading.Thread.CurrentThread.CurrentCulture = myC
 
-            Return sb.ToString.Replace("'", Convert.ToChar(34).ToString)
+            Return sb.ToString.Replace("'", ControlChars.Quote)
 
         Catch
             System.Threading.Thread.CurrentThread.CurrentCulture = myC
@@ -857,7 +857,7 @@ Public MustInherit Class StructureData
     Public Sub CreateClone()
         If TypeOf _SelectedElement Is StructureElement Then
             ' The copy is a snapshot taken now; later edits to the source do not reach it.
-            _CopyElement = CType(_SelectedElement, StructureElement).Clone
+            _CopyElement = _SelectedElement.Clone
         End If
     End Sub
 
@@ -928,7 +928,6 @@ Public MustInherit Class StructureData
     End Function
 
     Public Function ReplaceElement(ByVal oldElement As StructureElement, ByVal newElement As StructureElement, Optional ByVal InsertAsAClone As Boolean = True) As StructureElement
-        Dim list As StructureCollection = oldElement.Parent.List
         ' The index is taken before removal so the new element takes the old one's position in
         ' the same list.
         Dim index = oldElement.Parent.List.IndexOf(oldElement)
@@ -947,9 +946,6 @@ Public MustInherit Class StructureData
         End If
 
         OnElementReplaced(oldElement, newElement)
-
-        'setting component to nothing
-        oldElement = Nothing
 
         Return newElement
     End Function
