@@ -216,7 +216,6 @@ Public Class StructureComponent
 					' Child components load on this thread. Each nested Load ends with
 					' WaitAll, so their positions are complete when it returns.
 					AddComponent().Load(xmlNode.ChildNodes(i))
-					Exit Select
 
 				Case StructurePosition.PositionTag
 					' The position is added here, before its task starts, so list order
@@ -231,17 +230,16 @@ Public Class StructureComponent
 					loadTask.Start()
 
 					If Not IsLoadAsync Then loadTask.Wait()
-					Exit Select
 
 				Case Else
 					' Any other element whose name ends in "_CALCULATION" is also loaded as a
 					' position, so a different tag prefix is still read.
 					If Regex.IsMatch(xmlNode.ChildNodes(i).Name, "_CALCULATION\z") Then
-						Dim postionCalculation As StructurePosition = AddPosition()
+						Dim loadedCalculation As StructurePosition = AddPosition()
 						Dim calculationNode As XmlNode = xmlNode.ChildNodes(i)
 						Dim calculationTask = New Task(Sub()
 														   Thread.CurrentThread.CurrentCulture = loadCulture
-														   postionCalculation.Load(calculationNode)
+														   loadedCalculation.Load(calculationNode)
 													   End Sub)
 						taskList.Add(calculationTask)
 						calculationTask.Start()

@@ -4,7 +4,7 @@ Imports System.Text
 <Serializable()>
 Public MustInherit Class StructurePosition
 	Inherits StructureElement
-#Region "Delcarations"
+#Region "Declarations"
 
 	''' <summary>
 	''' The tag depends on Application.ProductName.

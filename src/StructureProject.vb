@@ -111,12 +111,12 @@ Public Class StructureProject : Inherits DataElement
 
 		Dim str As New StringBuilder("<Project>")
 		For i = 0 To m_BP.GetUpperBound(0)
-			str.Append(XML.ValueString("BP_" & i.ToString, m_BP(i).ToString))
+			str.Append(XML.ValueString("BP_" & i.ToString, m_BP(i)))
 		Next
 		For i = 0 To m_Adr.GetUpperBound(0)
-			str.Append(XML.ValueString("Adr_" & i.ToString, m_Adr(i).ToString))
+			str.Append(XML.ValueString("Adr_" & i.ToString, m_Adr(i)))
 		Next
-		str.Append(XML.ValueString("PrNr", m_PrNr.ToString))
+		str.Append(XML.ValueString("PrNr", m_PrNr))
 		str.Append("</Project>")
 
 		Return str.ToString
