@@ -61,7 +61,7 @@ Partial Public Class frmProjectExplorer
     Private _IsCopyFromClipBoard As Boolean = False
 
     Private _Language As Language.Language = Nothing
-    Private _spv(4) As String
+    Private _NodeTexts(4) As String
     Private _msg(0) As String
     Private _LanguageUsed As Boolean = False
 
@@ -173,10 +173,10 @@ Partial Public Class frmProjectExplorer
             TBB_Cut.ToolTipText = .GetString("TBB_Cut_TTT")
             TBB_Copy.ToolTipText = .GetString("TBB_Copy_TTT")
             TBB_Insert.ToolTipText = .GetString("TBB_Insert_TTT")
-            _spv(0) = .GetString("TVNode_Root")
-            _spv(1) = .GetString("TVNode_Projekt")
-            _spv(2) = .GetString("TVNode_Positions")
-            _spv(3) = .GetString("TVNode_Pos")
+            _NodeTexts(0) = .GetString("TVNode_Root")
+            _NodeTexts(1) = .GetString("TVNode_Projekt")
+            _NodeTexts(2) = .GetString("TVNode_Positions")
+            _NodeTexts(3) = .GetString("TVNode_Pos")
             _msg(0) = .GetString("msg_1")
             NewComponentToolStripMenuItem.Text = .GetString("mnuNewComponent")
             NewPositionToolStripMenuItem.Text = .GetString("mnuNewPosition")
@@ -200,9 +200,9 @@ Partial Public Class frmProjectExplorer
             _Language = New Language.Language
         End If
         If Not _LanguageUsed Then
-            _spv(0) = My.Resources.Resources.Projectfolder
-            _spv(1) = My.Resources.Resources.Project
-            _spv(2) = My.Resources.Resources.Positions
+            _NodeTexts(0) = My.Resources.Resources.Projectfolder
+            _NodeTexts(1) = My.Resources.Resources.Project
+            _NodeTexts(2) = My.Resources.Resources.Positions
             _msg(0) = My.Resources.Resources.DoYouWantToDeleteThisItem
             ExpandFrame1.HeaderText = My.Resources.Resources.Search
         End If
@@ -354,13 +354,13 @@ Partial Public Class frmProjectExplorer
                 For Index2 As Integer = 5 To 6
                     Dim img As Image = TreeViewProject.ImageList.Images(Index2)   'Das Blatt!
                     Dim graph As Graphics = Graphics.FromImage(img)
-                    Dim immg As Image = StatusIconImageList.Images(Index)
+                    Dim statusIcon As Image = StatusIconImageList.Images(Index)
                     Dim attr As ImageAttributes = New ImageAttributes
                     ' Low and high key are the same color, so only pixels exactly matching the
                     ' overlay's top-left pixel are left out.
-                    attr.SetColorKey(BackgroundImageColor(immg), BackgroundImageColor(immg))
+                    attr.SetColorKey(BackgroundImageColor(statusIcon), BackgroundImageColor(statusIcon))
                     Dim rect As Rectangle = New Rectangle(0, 0, img.Width, img.Height)
-                    graph.DrawImage(immg, rect, 0, 0, img.Width, img.Height, GraphicsUnit.Pixel, attr)
+                    graph.DrawImage(statusIcon, rect, 0, 0, img.Width, img.Height, GraphicsUnit.Pixel, attr)
                     TreeViewProject.ImageList.Images.Add(img)
                     graph.Dispose()
                     attr.Dispose()
@@ -439,15 +439,15 @@ Partial Public Class frmProjectExplorer
             ' Fixed layout: the root uses image 0, and the project (image 1) and positions folder
             ' (image 2) are its first and second child. SetSelectedNode_Project and
             ' SetSelectedNode_Position depend on this order.
-            A_Index = .Nodes.Add(New DataTreeNode(_spv(0), 0, 0))
+            A_Index = .Nodes.Add(New DataTreeNode(_NodeTexts(0), 0, 0))
             A_Node = DirectCast(.Nodes.Item(A_Index), DataTreeNode)
 
-            A_Index = A_Node.Nodes.Add(New DataTreeNode(_spv(1), 1, 1))
+            A_Index = A_Node.Nodes.Add(New DataTreeNode(_NodeTexts(1), 1, 1))
             ' Only the project node carries an element. The root and positions folder stay
             ' Nothing, which SetEnabledTreeViewButtons uses to tell them apart.
             DirectCast(A_Node.Nodes.Item(A_Index), DataTreeNode).NodeDataElement = _Data.Project
 
-            A_Index = A_Node.Nodes.Add(New DataTreeNode(_spv(2), 2, 2))
+            A_Index = A_Node.Nodes.Add(New DataTreeNode(_NodeTexts(2), 2, 2))
             _NodePos = DirectCast(A_Node.Nodes.Item(A_Index), DataTreeNode)
 
             'Hier die Position einfügen!
@@ -644,57 +644,53 @@ Partial Public Class frmProjectExplorer
     End Function
     Private Sub TreeView_List_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles TreeViewProject.DragDrop
         Try
-            Dim A_Node2Drop As DataTreeNode
-            Dim A_Node1Drop As DataTreeNode
+            Dim A_TargetNode As DataTreeNode
+            Dim A_DraggedNode As DataTreeNode
             If e.Data.GetDataPresent(GetType(DataTreeNode)) Then
                 Dim pt As Point = TreeViewProject.PointToClient(New Point(e.X, e.Y))
-                A_Node2Drop = DirectCast(TreeViewProject.GetNodeAt(pt), DataTreeNode)
-                A_Node1Drop = DirectCast(e.Data.GetData(GetType(DataTreeNode)), DataTreeNode)
-                If Not A_Node2Drop Is Nothing Then
+                A_TargetNode = DirectCast(TreeViewProject.GetNodeAt(pt), DataTreeNode)
+                A_DraggedNode = DirectCast(e.Data.GetData(GetType(DataTreeNode)), DataTreeNode)
+                If Not A_TargetNode Is Nothing Then
                     ' A node cannot be dropped on itself or on a node without a StructureElement,
                     ' such as the root or the positions folder.
-                    If Not A_Node2Drop.Equals(A_Node1Drop) And TypeOf A_Node2Drop.NodeDataElement Is StructureElement Then
+                    If Not A_TargetNode.Equals(A_DraggedNode) And TypeOf A_TargetNode.NodeDataElement Is StructureElement Then
                         'Nicht den eigenen Children das Parent auf die Kindknoten ziehen
-                        If TypeOf A_Node1Drop.NodeDataElement Is StructureComponent Then
+                        If TypeOf A_DraggedNode.NodeDataElement Is StructureComponent Then
                             ' A component dropped into one of its own descendants would become its
                             ' own ancestor, so such a drop is ignored.
-                            If IsParentItSelf(A_Node2Drop, A_Node1Drop) Then
+                            If IsParentItSelf(A_TargetNode, A_DraggedNode) Then
                                 Exit Sub
                             End If
                         End If
                         'Move the node to the former parents child collection 
-                        If TypeOf A_Node2Drop.NodeDataElement Is StructurePosition Or e.KeyState = 8 Then
-                            Dim A_ParentComponent As StructureComponent = DirectCast(A_Node2Drop.NodeDataElement, StructureElement).Parent
-                            Dim A_Element As StructureElement = DirectCast(A_Node1Drop.NodeDataElement, StructureElement)
+                        If TypeOf A_TargetNode.NodeDataElement Is StructurePosition Or e.KeyState = 8 Then
+                            Dim A_ParentComponent As StructureComponent = DirectCast(A_TargetNode.NodeDataElement, StructureElement).Parent
+                            Dim A_Element As StructureElement = DirectCast(A_DraggedNode.NodeDataElement, StructureElement)
 
                             ' The element leaves its old parent's list before it is inserted, so
                             ' it is never in two lists. The target index is read from the list
                             ' after that, so the element lands before the target as in the tree.
-                            DirectCast(A_Node1Drop.NodeDataElement, StructureElement).Parent.List.Remove(A_Node1Drop.NodeDataElement)
-                            A_ParentComponent.Insert(A_ParentComponent.List.IndexOf(A_Node2Drop.NodeDataElement), A_Element)
-                            Dim B_NodeDrop As DataTreeNode = A_Node1Drop
-                            B_NodeDrop.NodeDataElement = A_Element
-                            A_Node1Drop.Remove()
-                            A_Node2Drop.Parent.Nodes.Insert(A_Node2Drop.Index, B_NodeDrop)
-                            If Not B_NodeDrop.Text.Equals(B_NodeDrop.NodeDataElement.Text) Then
-                                B_NodeDrop.Text = B_NodeDrop.NodeDataElement.Text
+                            A_Element.Parent.List.Remove(A_Element)
+                            A_ParentComponent.Insert(A_ParentComponent.List.IndexOf(A_TargetNode.NodeDataElement), A_Element)
+                            A_DraggedNode.Remove()
+                            A_TargetNode.Parent.Nodes.Insert(A_TargetNode.Index, A_DraggedNode)
+                            If Not A_DraggedNode.Text.Equals(A_Element.Text) Then
+                                A_DraggedNode.Text = A_Element.Text
                             End If
 
-                        ElseIf TypeOf A_Node2Drop.NodeDataElement Is StructureComponent Then
-                            Dim A_ParentComponent As StructureComponent = DirectCast(A_Node2Drop.NodeDataElement, StructureComponent)
-                            Dim A_Element As StructureElement = DirectCast(A_Node1Drop.NodeDataElement, StructureElement)
+                        ElseIf TypeOf A_TargetNode.NodeDataElement Is StructureComponent Then
+                            Dim A_ParentComponent As StructureComponent = DirectCast(A_TargetNode.NodeDataElement, StructureComponent)
+                            Dim A_Element As StructureElement = DirectCast(A_DraggedNode.NodeDataElement, StructureElement)
 
-                            DirectCast(A_Node1Drop.NodeDataElement, StructureElement).Parent.List.Remove(A_Node1Drop.NodeDataElement)
+                            A_Element.Parent.List.Remove(A_Element)
                             A_ParentComponent.Add(A_Element)
 
 
-                            Dim B_NodeDrop As DataTreeNode = A_Node1Drop
-                            B_NodeDrop.NodeDataElement = A_Element
-                            A_Node1Drop.Remove()
-                            A_Node2Drop.Nodes.Add(B_NodeDrop)
+                            A_DraggedNode.Remove()
+                            A_TargetNode.Nodes.Add(A_DraggedNode)
 
-                            If Not B_NodeDrop.Text.Equals(B_NodeDrop.NodeDataElement.Text) Then
-                                B_NodeDrop.Text = B_NodeDrop.NodeDataElement.Text
+                            If Not A_DraggedNode.Text.Equals(A_Element.Text) Then
+                                A_DraggedNode.Text = A_Element.Text
                             End If
                         End If
                     End If
@@ -856,7 +852,7 @@ Partial Public Class frmProjectExplorer
                 For Each nde As TreeNode In _NodePos.Nodes
                     ' The search text is a regular expression. An invalid pattern throws, is shown
                     ' as an error, and the cursor is still reset.
-                    SourceNode(nde, cbSearch.Text)
+                    SearchNode(nde, cbSearch.Text)
                 Next
                 If cbSearch.Items.Contains(cbSearch.Text) = False Then
                     ' New search terms go to the top of the history, once each.
@@ -870,12 +866,12 @@ Partial Public Class frmProjectExplorer
 
     End Sub
 
-    Private Sub SourceNode(ByVal node As TreeNode, ByVal pattern As String)
+    Private Sub SearchNode(ByVal node As TreeNode, ByVal pattern As String)
         If Regex.Match(node.ToString, pattern, RegexOptions.IgnoreCase).Success Then
             listboxSearch.Items.Add(node)
         End If
         For Each subnode As TreeNode In node.Nodes
-            SourceNode(subnode, pattern)
+            SearchNode(subnode, pattern)
         Next
     End Sub
 
@@ -895,9 +891,9 @@ Partial Public Class frmProjectExplorer
     ''' tree.
     ''' </summary>
     Public Sub UpdateCulture()
-        _spv(0) = My.Resources.Resources.Projectfolder
-        _spv(1) = My.Resources.Resources.Project
-        _spv(2) = My.Resources.Resources.Positions
+        _NodeTexts(0) = My.Resources.Resources.Projectfolder
+        _NodeTexts(1) = My.Resources.Resources.Project
+        _NodeTexts(2) = My.Resources.Resources.Positions
         _msg(0) = My.Resources.Resources.DoYouWantToDeleteThisItem
         ExpandFrame1.HeaderText = My.Resources.Resources.Search
         NewTreeView()
