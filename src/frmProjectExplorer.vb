@@ -718,7 +718,6 @@ Partial Public Class frmProjectExplorer
     End Sub
 
     Private Sub Data_AddNewElement(ByVal sender As Object, ByVal e As AddNewStructureElementEventArgs)
-        Dim A_ParentComponent As StructureComponent = e.Element.Parent
         Dim A_Node As DataTreeNode = Nothing
 
         ' Children of the root component hang under the positions folder. An element whose parent
